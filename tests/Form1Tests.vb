@@ -8,15 +8,15 @@ Public Class Form1Tests
 
     Private Shared ReadOnly Criados As String() = {"Paulo Henrique", "Helena", "Ricardo", "Beatriz"}
     Private ReadOnly _form As New UsandoMongoDB.Form1()
-    Private ReadOnly _pessoas As IMongoCollection(Of BsonDocument) =
-        New MongoClient("mongodb://localhost").GetDatabase("TesteMongoDB").GetCollection(Of BsonDocument)("Pessoas")
+    Private ReadOnly _pessoas As MongoCollection(Of BsonDocument) =
+        New MongoClient("mongodb://localhost").GetServer().GetDatabase("TesteMongoDB").GetCollection("Pessoas")
 
     Shared Sub New()
         MongoStandIn.Server.Start()
     End Sub
 
     Public Sub New()
-        _pessoas.DeleteMany(New BsonDocument())
+        _pessoas.RemoveAll()
         _form.Show()
     End Sub
 
@@ -47,7 +47,7 @@ Public Class Form1Tests
     End Function
 
     Private Function StoredNames() As String()
-        Return _pessoas.Find(New BsonDocument()).ToList().Select(Function(d) d("Nome").AsString).ToArray()
+        Return _pessoas.FindAll().Select(Function(d) d("Nome").AsString).ToArray()
     End Function
 
     <Fact>
@@ -99,7 +99,7 @@ Public Class Form1Tests
     <Fact>
     Public Sub TodosStopsWithAnErrorAtADocumentWithoutSobrenome()
         Click("btnCriar")
-        _pessoas.InsertOne(New BsonDocument("Nome", "Sem Sobrenome"))
+        _pessoas.Insert(New BsonDocument("Nome", "Sem Sobrenome"))
         Assert.StartsWith("Erro ao listar objetos : ", Click("btnTodos").Single())
         Assert.Equal(4, Listed().Length)
     End Sub

@@ -1,8 +1,9 @@
 ' Stand-in for a MongoDB server, which can't be had on this machine. It listens on localhost:27017
-' and speaks the part of MongoDB's wire protocol that MongoDB.Driver 2.30 uses: the handshake on
-' OP_QUERY, everything else on OP_MSG. It holds databases and collections in memory and does the
-' work of hello, insert, find (equality on top-level fields, sort, limit), update (replacement,
-' upsert) and delete. BSON is read and written with MongoDB.Bson.
+' and speaks the part of MongoDB's wire protocol that the legacy driver (mongocsharpdriver 1.9) uses:
+' OP_QUERY, answered with OP_REPLY, for commands and queries alike. It holds databases and
+' collections in memory and does the work of ping, ismaster, buildinfo, queries (equality on
+' top-level fields, sort, limit), insert, update (replacement, upsert) and delete. BSON is read and
+' written with the driver's MongoDB.Bson.
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
@@ -11,7 +12,7 @@ Imports MongoDB.Bson
 Imports MongoDB.Bson.Serialization
 
 Public Module Server
-    Private Const OpReply As Integer = 1, OpQuery As Integer = 2004
+    Private Const OpReply As Integer = 1
     ''' <summary>The stored documents of each collection, by "database.collection".</summary>
     Private ReadOnly Collections As New Dictionary(Of String, List(Of BsonDocument))
 
@@ -48,99 +49,74 @@ Public Module Server
                     Return
                 End Try
                 Dim requestId = reader.ReadInt32()
-                reader.ReadInt32()
-                Dim opCode = reader.ReadInt32()
+                ' responseTo, then opCode: always OP_QUERY from the legacy driver
+                reader.ReadInt64()
                 Dim body = reader.ReadBytes(length - 16)
-                Dim prefix As Byte()
-                Dim command As BsonDocument
-                If opCode = OpQuery Then
-                    ' int32 flags, cstring collection name, int32 skip, int32 numberToReturn, the query
-                    command = ReadDocument(body, Array.IndexOf(body, CByte(0), 4) + 9)
-                    ' int32 flags, int64 cursor id, int32 starting from, int32 number returned = 1
-                    prefix = New Byte(19) {}
-                    prefix(16) = 1
-                Else
-                    command = ReadMessage(body)
-                    ' uint32 flag bits, then one section of kind 0
-                    prefix = New Byte(4) {}
-                End If
-                Dim reply = Execute(command).ToBson()
+                ' int32 flags, cstring full collection name, int32 skip, int32 numberToReturn, the query
+                Dim nameEnd = Array.IndexOf(body, CByte(0), 4)
+                Dim ns = Text.Encoding.UTF8.GetString(body, 4, nameEnd - 4)
+                Dim query = ReadDocument(body, nameEnd + 9)
+                Dim documents = If(ns.EndsWith(".$cmd"), {Execute(ns.Remove(ns.Length - 5), query)}, Find(ns, query, BitConverter.ToInt32(body, nameEnd + 5)))
+                Dim replies = documents.Select(Function(d) d.ToBson()).ToList()
                 Dim writer As New BinaryWriter(stream)
-                writer.Write(16 + prefix.Length + reply.Length)
+                writer.Write(36 + replies.Sum(Function(d) d.Length))
                 writer.Write(0)
                 writer.Write(requestId)
-                writer.Write(If(opCode = OpQuery, OpReply, opCode))
-                writer.Write(prefix)
-                writer.Write(reply)
+                writer.Write(OpReply)
+                ' int32 flags, int64 cursor id 0, int32 starting from, int32 number returned
+                writer.Write(New Byte(15) {})
+                writer.Write(replies.Count)
+                For Each reply In replies
+                    writer.Write(reply)
+                Next
                 writer.Flush()
             Loop
         End Using
     End Sub
 
-    ''' <summary>The command of an OP_MSG, with the documents of its kind 1 sections as arrays in it.</summary>
-    Private Function ReadMessage(body As Byte()) As BsonDocument
-        Dim command As New BsonDocument()
-        Dim payloads As New BsonDocument()
-        Dim position = 4
-        Dim ending = body.Length - If((body(0) And 1) = 1, 4, 0)
-        While position < ending
-            Dim kind = body(position)
-            position += 1
-            Dim size = BitConverter.ToInt32(body, position)
-            If kind = 0 Then
-                command = ReadDocument(body, position)
-            Else
-                Dim nameEnd = Array.IndexOf(body, CByte(0), position + 4)
-                Dim documents As New BsonArray()
-                Dim p = nameEnd + 1
-                While p < position + size
-                    documents.Add(ReadDocument(body, p))
-                    p += BitConverter.ToInt32(body, p)
-                End While
-                payloads.Add(Text.Encoding.UTF8.GetString(body, position + 4, nameEnd - position - 4), documents)
-            End If
-            position += size
-        End While
-        Return command.Merge(payloads)
-    End Function
-
     Private Function ReadDocument(bytes As Byte(), offset As Integer) As BsonDocument
         Return BsonSerializer.Deserialize(Of BsonDocument)(New MemoryStream(bytes, offset, BitConverter.ToInt32(bytes, offset)))
     End Function
 
-    Private Function Execute(command As BsonDocument) As BsonDocument
-        Dim name = command.GetElement(0).Name
-        Dim ns = command.GetValue("$db", "admin").AsString & "." & command(0).ToString()
+    ''' <summary>The stored documents of a collection, by "database.collection".</summary>
+    Private Function Stored(ns As String) As List(Of BsonDocument)
+        If Not Collections.ContainsKey(ns) Then Collections(ns) = New List(Of BsonDocument)
+        Return Collections(ns)
+    End Function
+
+    ''' <summary>The answer to a query on a collection: a plain filter, or {$query, $orderby}; a negative number to return is a limit.</summary>
+    Private Function Find(ns As String, query As BsonDocument, numberToReturn As Integer) As BsonDocument()
         SyncLock Collections
-            Dim stored As List(Of BsonDocument) = Nothing
-            If command(0).IsString AndAlso Not Collections.TryGetValue(ns, stored) Then
-                stored = New List(Of BsonDocument)
-                Collections(ns) = stored
-            End If
+            Dim found = Matching(Stored(ns), query.GetValue("$query", query))
+            ' Sorting by the last key first lets the stable sorts leave the first key deciding.
+            For Each key In query.GetValue("$orderby", New BsonDocument()).AsBsonDocument.Reverse()
+                Dim field = Function(d As BsonDocument) d.GetValue(key.Name, BsonNull.Value)
+                found = If(key.Value.ToInt32() < 0, found.OrderByDescending(field), found.OrderBy(field))
+            Next
+            If numberToReturn < 0 Then found = found.Take(-numberToReturn)
+            Return found.ToArray()
+        End SyncLock
+    End Function
+
+    Private Function Execute(database As String, command As BsonDocument) As BsonDocument
+        Dim name = command.GetElement(0).Name
+        SyncLock Collections
+            Dim stored = If(command(0).IsString, Server.Stored(database & "." & command(0).AsString), Nothing)
             Dim n = 0
             Select Case name
-                Case "hello", "isMaster", "ismaster"
+                Case "ismaster"
                     Return New BsonDocument From {
-                        {"isWritablePrimary", True}, {"ismaster", True}, {"helloOk", True},
-                        {"maxBsonObjectSize", 16777216}, {"maxMessageSizeBytes", 48000000},
-                        {"maxWriteBatchSize", 100000}, {"localTime", DateTime.UtcNow},
-                        {"minWireVersion", 0}, {"maxWireVersion", 17}, {"ok", 1}}
+                        {"ismaster", True}, {"maxBsonObjectSize", 16777216}, {"maxMessageSizeBytes", 48000000},
+                        {"maxWriteBatchSize", 1000}, {"localTime", DateTime.UtcNow},
+                        {"minWireVersion", 0}, {"maxWireVersion", 2}, {"ok", 1}}
+                Case "ping"
+                Case "buildinfo"
+                    Return New BsonDocument From {{"version", "2.6.0"}, {"bits", 64}, {"gitVersion", ""}, {"sysInfo", ""}, {"ok", 1}}
                 Case "insert"
                     For Each document In command("documents").AsBsonArray
                         stored.Add(document.AsBsonDocument)
                         n += 1
                     Next
-                Case "find"
-                    Dim found = Matching(stored, command.GetValue("filter", New BsonDocument()))
-                    ' Sorting by the last key first lets the stable sorts leave the first key deciding.
-                    For Each key In command.GetValue("sort", New BsonDocument()).AsBsonDocument.Reverse()
-                        Dim field = Function(d As BsonDocument) d.GetValue(key.Name, BsonNull.Value)
-                        found = If(key.Value.ToInt32() < 0, found.OrderByDescending(field), found.OrderBy(field))
-                    Next
-                    Dim limit = Math.Abs(command.GetValue("limit", 0).ToInt32())
-                    If limit > 0 Then found = found.Take(limit)
-                    Dim cursor As New BsonDocument From {{"firstBatch", New BsonArray(found)}, {"id", 0L}, {"ns", ns}}
-                    Return New BsonDocument From {{"cursor", cursor}, {"ok", 1}}
                 Case "update"
                     Dim upserted As New BsonArray()
                     Dim updates = command("updates").AsBsonArray
@@ -171,7 +147,6 @@ Public Module Server
                             n += 1
                         Next
                     Next
-                Case "endSessions", "killCursors"
                 Case Else
                     Return New BsonDocument From {{"ok", 0}, {"errmsg", "no such command: '" & name & "'"}, {"code", 59}}
             End Select
