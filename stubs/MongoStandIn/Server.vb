@@ -41,6 +41,7 @@ Public Module Server
         Using client
             Dim stream = client.GetStream()
             Dim reader As New BinaryReader(stream)
+            Dim writer As New BinaryWriter(stream)
             Do
                 Dim length As Integer
                 Try
@@ -58,7 +59,6 @@ Public Module Server
                 Dim query = ReadDocument(body, nameEnd + 9)
                 Dim documents = If(ns.EndsWith(".$cmd"), {Execute(ns.Remove(ns.Length - 5), query)}, Find(ns, query, BitConverter.ToInt32(body, nameEnd + 5)))
                 Dim replies = documents.Select(Function(d) d.ToBson()).ToList()
-                Dim writer As New BinaryWriter(stream)
                 writer.Write(36 + replies.Sum(Function(d) d.Length))
                 writer.Write(0)
                 writer.Write(requestId)
